@@ -1,0 +1,163 @@
+Imports System.ServiceModel
+Imports RenleTro
+Imports RenleTro.GalaxyTrack.MasterSpas.Core
+
+Namespace GalaxyTrack_Server
+''' <summary>
+''' A single instance serves every client, so _Callbacks holds the callbacks of all connected
+''' clients. Because the constructor takes a parameter, WCF cannot create this object itself, and
+''' the host must be given the instance.
+''' </summary>
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)> _
+Public Class GalaxyTrackHostService
+    Implements RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostService
+
+    Private ReadOnly _Callbacks As IList(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback) = New List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback)
+    Private ReadOnly _ScanMgr As SystemManager
+    ''' <summary>
+    ''' This list is Shared and is used by both notification methods. It is emptied at the end of
+    ''' each pass.
+    ''' </summary>
+    Private Shared toBeRemoved As List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback) _
+                                = New List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback)
+
+    Public Sub New(ScanMgr As SystemManager)
+        _ScanMgr = ScanMgr
+        ' The handlers are attached before Start so that events raised while the manager starts
+        ' are not missed.
+        AddHandler _ScanMgr.StationUpdated, AddressOf onStationUpdated
+        AddHandler _ScanMgr.StationConnected, AddressOf onStationConnected
+        AddHandler _ScanMgr.StationAdded, AddressOf onStationAdded
+        AddHandler _ScanMgr.StationConnectionStatusChanged, AddressOf onStationConnectionStatusChanged
+        AddHandler _ScanMgr.StationStatusChanged, AddressOf onStationStatusChanged
+        AddHandler _ScanMgr.DatabaseConnectionStateChanged, AddressOf onDatabaseConnectionStateChanged
+        _ScanMgr.Start()
+    End Sub
+
+    Public Function GetVersion() As String Implements IGalaxyTrackHostService.GetVersion
+        Return My.Application.Info.Version.ToString()
+    End Function
+
+    Public Sub RegisterForStationStatus() Implements IGalaxyTrackHostService.RegisterForStationStatus
+        ' A client that registers twice is added twice and then receives every notification twice.
+        Dim callbackChannel = OperationContext.Current.GetCallbackChannel(Of IGalaxyTrackHostServiceCallback)()
+        If callbackChannel IsNot Nothing Then
+            _Callbacks.Add(callbackChannel)
+        End If
+    End Sub
+
+    Public Function GetAllStations() As List(Of StationInfo) Implements IGalaxyTrackHostService.GetAllStations
+        If _ScanMgr IsNot Nothing Then
+            Return _ScanMgr.GetAllStations()
+        End If
+        ' This is Nothing only when the service was constructed with no manager.
+        Return Nothing
+    End Function
+
+    Public Function UpdateStationList() As Boolean Implements IGalaxyTrackHostService.UpdateStationList
+        If _ScanMgr IsNot Nothing Then
+            _ScanMgr.UpdateStationlist()
+            ' True only means the refresh was requested, not that it succeeded.
+            Return True
+        End If
+        Return False
+    End Function
+
+    Public Function GetDatabaseStatus() As List(Of DatabaseStatus) Implements IGalaxyTrackHostService.GetDatabaseStatus
+        If _ScanMgr IsNot Nothing Then
+            Return _ScanMgr.GetDatabaseStatuses
+        End If
+
+        Return Nothing
+
+    End Function
+
+    ''' <summary>
+    ''' The codes 0 to 4 must match the handlers below. Any other code sends nothing.
+    ''' </summary>
+    Private Sub onCallbackReceiveStationUpdate(eventCode As Integer, stationInfo As StationInfo)
+        'send a callback from the service to all clients
+        For Each stationInfoCallback In _Callbacks
+            ' Only a CommunicationException drops a client. Any other exception stops the loop and
+            ' reaches the event source.
+            Try
+                Select Case eventCode
+                    Case 0
+                        stationInfoCallback.onStationStatusChanged(stationInfo)
+                    Case 1
+                        stationInfoCallback.onStationConnected(stationInfo)
+                    Case 2
+                        stationInfoCallback.onStationAdded(stationInfo)
+                    Case 3
+                        stationInfoCallback.onStationConnectionStatusChanged(stationInfo)
+                    Case 4
+                        stationInfoCallback.onStationUpdated(stationInfo)
+                End Select
+            Catch ex As CommunicationException
+                Logger.Log(Logger.LogLevel.Error, String.Format(My.Resources.Exception_ServiceCommunication, ex.GetType.ToString, ex.Message))
+                toBeRemoved.Add(stationInfoCallback)
+            End Try
+        Next
+
+        ' Removal waits until the loop ends, because changing _Callbacks while enumerating it
+        ' throws InvalidOperationException.
+        If (toBeRemoved.Count > 0) Then
+            For Each stationInfoCallback In toBeRemoved
+                Try
+                    _Callbacks.Remove(stationInfoCallback)
+                Catch ex As Exception
+                End Try
+            Next
+            toBeRemoved.Clear()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' This follows the same drop-on-failure rule as the station notifications.
+    ''' </summary>
+    Private Sub onDatabaseUpdate(ByVal dbStatus As DatabaseStatus)
+        For Each stationInfoCallback In _Callbacks
+            Try
+                stationInfoCallback.onDatabaseEvent(dbStatus)
+            Catch ex As CommunicationException
+                toBeRemoved.Add(stationInfoCallback)
+                Logger.Log(Logger.LogLevel.Error, String.Format(My.Resources.Exception_ServiceCommunication, ex.GetType.ToString, ex.Message))
+            End Try
+        Next
+
+        If (toBeRemoved.Count > 0) Then
+            For Each stationInfoCallback In toBeRemoved
+                Try
+                    _Callbacks.Remove(stationInfoCallback)
+                Catch ex As Exception
+                End Try
+            Next
+            toBeRemoved.Clear()
+        End If
+    End Sub
+
+    Private Sub onStationUpdated(stationInfo As StationInfo)
+        onCallbackReceiveStationUpdate(4, stationInfo)
+    End Sub
+
+    Private Sub onStationConnected(stationInfo As StationInfo)
+        onCallbackReceiveStationUpdate(1, stationInfo)
+    End Sub
+
+    Private Sub onStationAdded(stationInfo As StationInfo)
+        onCallbackReceiveStationUpdate(2, stationInfo)
+    End Sub
+
+    Private Sub onStationConnectionStatusChanged(stationInfo As StationInfo)
+        onCallbackReceiveStationUpdate(3, stationInfo)
+    End Sub
+
+    Private Sub onStationStatusChanged(stationInfo As StationInfo)
+        onCallbackReceiveStationUpdate(0, stationInfo)
+    End Sub
+
+    Private Sub onDatabaseConnectionStateChanged(ByVal dbStatus As DatabaseStatus)
+        onDatabaseUpdate(dbStatus)
+    End Sub
+End Class
+End Namespace
