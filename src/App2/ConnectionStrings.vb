@@ -22,16 +22,16 @@ Namespace App2
             connectionStringBuilder.ApplicationName = My.Application.Info.ProductName
             ' The timeout is in seconds, and 30 doubles the SqlClient default of 15.
             connectionStringBuilder.ConnectTimeout = 30
-            connectionStringBuilder.DataSource = GalaxyTrack_Server.App.Configuration.DatabaseServer
-            connectionStringBuilder.InitialCatalog = GalaxyTrack_Server.App.Configuration.DatabaseName
+            connectionStringBuilder.DataSource = GalaxyTrack_Server.App.Configuration.SQLDataSource
+            connectionStringBuilder.InitialCatalog = GalaxyTrack_Server.App.Configuration.SQLInitialCatalog
             ' A trusted connection uses the Windows account of the process, so any configured
             ' username and password are ignored.
-            If GalaxyTrack_Server.App.Configuration.TrustedConnection Then
+            If GalaxyTrack_Server.App.Configuration.SQLIntegratedSecurity Then
                 connectionStringBuilder.IntegratedSecurity = True
             Else
                 connectionStringBuilder.IntegratedSecurity = False
-                connectionStringBuilder.UserID = GalaxyTrack_Server.App.Configuration.DatabaseUsername
-                connectionStringBuilder.Password = GalaxyTrack_Server.App.Configuration.DatabasePassword
+                connectionStringBuilder.UserID = GalaxyTrack_Server.App.Configuration.SQLUser
+                connectionStringBuilder.Password = GalaxyTrack_Server.App.Configuration.SQLPassword
             End If
             Return connectionStringBuilder.ConnectionString
         End Function
@@ -44,14 +44,14 @@ Namespace App2
             Dim connectionStringBuilder As New SqlConnectionStringBuilder()
             connectionStringBuilder.ApplicationName = My.Application.Info.ProductName
             connectionStringBuilder.ConnectTimeout = 30
-            connectionStringBuilder.DataSource = GalaxyTrack_Server.App.Configuration.FallbackDatabaseServer
-            connectionStringBuilder.InitialCatalog = GalaxyTrack_Server.App.Configuration.FallbackDatabaseName
-            If GalaxyTrack_Server.App.Configuration.FallbackTrustedConnection Then
+            connectionStringBuilder.DataSource = GalaxyTrack_Server.App.Configuration.SQLIxreLiaDataSource
+            connectionStringBuilder.InitialCatalog = GalaxyTrack_Server.App.Configuration.SQLIxreLiaInitialCatalog
+            If GalaxyTrack_Server.App.Configuration.SQLIxreLiaIntegratedSecurity Then
                 connectionStringBuilder.IntegratedSecurity = True
             Else
                 connectionStringBuilder.IntegratedSecurity = False
-                connectionStringBuilder.UserID = GalaxyTrack_Server.App.Configuration.FallbackDatabaseUsername
-                connectionStringBuilder.Password = GalaxyTrack_Server.App.Configuration.FallbackDatabasePassword
+                connectionStringBuilder.UserID = GalaxyTrack_Server.App.Configuration.SQLIxreLiaUser
+                connectionStringBuilder.Password = GalaxyTrack_Server.App.Configuration.SQLIxreLiaPassword
             End If
             Return connectionStringBuilder.ConnectionString
         End Function

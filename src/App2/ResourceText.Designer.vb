@@ -1,4 +1,4 @@
-Namespace App2
+Namespace My.Resources
 
     '''<summary>
     '''  A strongly-typed resource class, for looking up localized strings, etc.
@@ -38,6 +38,15 @@ Namespace App2
             Set(ByVal value As Global.System.Globalization.CultureInfo)
                 resourceCulture = value
             End Set
+        End Property
+
+        '''<summary>
+        '''  Looks up a localized string similar to Communication with a monitoring client failed ({0}): {1}.
+        '''</summary>
+        Friend ReadOnly Property Exception_ServiceCommunication() As String
+            Get
+                Return ResourceManager.GetString("Exception_ServiceCommunication", resourceCulture)
+            End Get
         End Property
     End Module
 End Namespace

@@ -2,6 +2,7 @@ Namespace GalaxyTrack_Server
 Public Class App
     Shared Sub New()
         ' Field initializers run first, so Configuration already exists here.
+        Configuration.SetDefaults()
         Configuration.Initialize(Nothing, Nothing, Nothing)
     End Sub
 

@@ -53,9 +53,8 @@ Public Class DBManager
                 prm = cmd.Parameters.Add(CreateParameter(PrmLogLevel, Level, SqlDbType.VarChar, True))
                 prm = cmd.Parameters.Add(CreateParameter(PrmLogMessage, Message, SqlDbType.VarChar, True))
                 cnx.Open()
-                ' True only when the command reports exactly two affected rows; any other count
-                ' returns False even if the command ran.
-                Return cmd.ExecuteNonQuery = 2
+                ' True only when the command reports the one row it writes.
+                Return cmd.ExecuteNonQuery = 1
             End Using
         Catch ex As Exception
             RenleTro.Logger.Log(RenleTro.Logger.LogLevel.Error, "Exception calling LogEvent: {0}", ex)
@@ -72,9 +71,9 @@ Public Class DBManager
                 prm = cmd.Parameters.Add(CreateParameter(PrmStationAlias, StnInfo.StationAlias, SqlDbType.VarChar, True))
                 prm = cmd.Parameters.Add(CreateParameter(PrmStationName, StnInfo.Name, SqlDbType.VarChar, True))
                 cnx.Open()
-                ' True only when exactly four rows are affected; a different count returns False
+                ' True only when the station's row was changed, so an unknown name returns False
                 ' without an error being logged.
-                Return cmd.ExecuteNonQuery = 4
+                Return cmd.ExecuteNonQuery = 1
             End Using
         Catch ex As Exception
             RenleTro.Logger.Log(RenleTro.Logger.LogLevel.Error, "Exception calling UpdateStation: {0}", ex)

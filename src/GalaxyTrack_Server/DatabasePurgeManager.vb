@@ -28,6 +28,15 @@ Public Class DatabasePurgeManager
                                            "WHERE Timestamp < @purgeDate " & _
                                            "SELECT @rowCnt=@@ROWCOUNT"
 
+    Private Shared ReadOnly _Instance As New DatabasePurgeManager
+
+    ''' <summary>
+    ''' Returns the sole instance of the purge manager
+    ''' </summary>
+    Public Shared Function GetInstance() As DatabasePurgeManager
+        Return _Instance
+    End Function
+
     Public Sub New()
         MyBase.New()
 
@@ -53,6 +62,7 @@ Public Class DatabasePurgeManager
     Protected Overrides Sub ThreadMain()
 
         Log(LogLevel.Debug, "Started Thread " & Me.Name)
+        InitManager()
 
         Dim waitHndls(2) As WaitHandle
         waitHndls(0) = Me.ShutdownEvent
@@ -84,6 +94,7 @@ Public Class DatabasePurgeManager
             End Select
         End While
 
+        ShutdownManager()
         Log(LogLevel.Debug, "Exited Thread " & Me.Name)
     End Sub
 
@@ -118,8 +129,8 @@ Public Class DatabasePurgeManager
             _PurgeList.Add(POST_ELT_CMD, App.Configuration.EventLogPurgeDays)
         End If
 
-        If App.Configuration.TagObservationPurgeDays > 0 Then
-            _PurgeList.Add(POST_TOL_CMD, App.Configuration.TagObservationPurgeDays)
+        If App.Configuration.TagObservationLogPurgeDays > 0 Then
+            _PurgeList.Add(POST_TOL_CMD, App.Configuration.TagObservationLogPurgeDays)
         End If
 
     End Sub

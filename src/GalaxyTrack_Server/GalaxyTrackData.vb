@@ -160,19 +160,19 @@ Public Class GalaxyTrackData
         Try
             Using dispCmd As SqlCommand = CreateCommand(RET_PROC_MSG, conn)
                 dispCmd.Parameters.Add(New SqlParameter("@Timestamp", TagObs.Timestamp))
-                dispCmd.Parameters.Add(New SqlParameter("@UserEpc96", SqlDbType.Binary, 12, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, _byteArray2SqlBinary(TagObs.S_EPC96())))
+                dispCmd.Parameters.Add(New SqlParameter("@UserEpc96", SqlDbType.Binary, 12, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, _byteArray2SqlBinary(TagObs.S_EPC96())))
                 If TagObs.UserId IsNot Nothing Then
-                    dispCmd.Parameters.Add(New SqlParameter("@UserId", SqlDbType.VarBinary, CInt(RFID_UID_LIMIT / 8), ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, VarBinary(TagObs.UserId())))
+                    dispCmd.Parameters.Add(New SqlParameter("@UserId", SqlDbType.VarBinary, CInt(RFID_UID_LIMIT / 8), ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, VarBinary(TagObs.UserId())))
                 Else
                     dispCmd.Parameters.Add(New SqlParameter("@UserId", DBNull.Value))
                 End If
-                dispCmd.Parameters.Add(New SqlParameter("@StationName", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, TagObs.StationName))
-                dispCmd.Parameters.Add(New SqlParameter("@ReaderId", SqlDbType.VarChar, STN_ALIAS_SIZE, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, TagObs.ReaderId))
+                dispCmd.Parameters.Add(New SqlParameter("@StationName", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, TagObs.StationName))
+                dispCmd.Parameters.Add(New SqlParameter("@ReaderId", SqlDbType.VarChar, STN_ALIAS_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, TagObs.ReaderId))
                 dispCmd.Parameters.Add(New SqlParameter("@Antenna", TagObs.Antenna))
                 dispCmd.Parameters.Add(New SqlParameter("@Power", TagObs.Power))
                 dispCmd.Parameters.Add(New SqlParameter("@ErrorCode", TagObs.ErrorCode))
-                dispCmd.Parameters.Add(New SqlParameter("@IsIdAuthentic", SqlDbType.Bit, 32, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, TagObs.Code1))
-                dispCmd.Parameters.Add(New SqlParameter("@DeviceSerialNumber", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, TagObs.DeviceSerialNumber))
+                dispCmd.Parameters.Add(New SqlParameter("@IsIdAuthentic", SqlDbType.Bit, 32, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, TagObs.Code1))
+                dispCmd.Parameters.Add(New SqlParameter("@DeviceSerialNumber", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, TagObs.DeviceSerialNumber))
                 ErrMsg = CheckReturnMsg(dispCmd.ExecuteScalar())
                 ErrMsg = CheckReturnMsg(dispCmd.Parameters)
                 RetVal = (RetMessage.Code = ErrorCode.SUCCESS)
@@ -199,7 +199,7 @@ Public Class GalaxyTrackData
                             Using cmd As SqlCommand = CreateCommand("spGetEpcTagBySerialNumber", conn)
                                 cmd.Parameters.AddWithValue("@SerialNumber", SerialNumber)
                                 ByteArr = CStr(cmd.ExecuteScalar())
-                                If IsDBNull(ByteArr) Then
+                                If ByteArr Is Nothing Then
                                     rpy.ErrCode = ErrorCode.TAG_ID_NOT_FOUND_IN_DATABASE
                                     rpy.ErrMsg = ERR_MSG_TAG_NOT_FOUND_IN_DB
                                     Exit Select
@@ -222,7 +222,7 @@ Public Class GalaxyTrackData
         Dim stnMstr As StationMaster = New StationMaster(ErrorCode.TAG_ID_NOT_FOUND_IN_DATABASE, String.Format(ERR_MSG_NOT_FOUND_IN_DB, "Station Master Table", stnAlias, ERR_MSG_sp_StationLogon))
         Try
             Using cmd As SqlCommand = CreateCommand("spGetStationMaster", conn)
-                cmd.Parameters.Add(New SqlParameter("@ReaderId", SqlDbType.VarChar, STN_ALIAS_SIZE, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, stnAlias))
+                cmd.Parameters.Add(New SqlParameter("@ReaderId", SqlDbType.VarChar, STN_ALIAS_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, stnAlias))
                 Using rPimMsg As SqlDataReader = cmd.ExecuteReader()
                     Select Case True
                         Case rPimMsg.Read()
@@ -249,6 +249,13 @@ Public Class GalaxyTrackData
         Dim sw As New Stopwatch : sw.Start()
         Dim clientID As String = GetClientID()
         Dim rpy As StationReply = New StationReply(ErrorCode.LOG_INVENTORY_SUCCESS_BUT_EMPTY_LIST, ERR_MSG_SUCCESS)
+        ' Each observation is saved under the inventory's id, as LogInventoryObservation saves one;
+        ' the first that is not saved ends the list with its reply.
+        For Each InventoryObs As InventoryObservation In If(InventoryList, New InventoryObservation() {})
+            InventoryObs.InventoryId = InventoryId
+            rpy = LogInventoryObservation(InventoryObs)
+            If rpy.ErrCode <> ErrorCode.LOG_INVENTORY_SUCCESS Then Exit For
+        Next
         sw.Stop()
         rpy.CurrentTime = Date.Now
         Return rpy
@@ -297,11 +304,11 @@ Public Class GalaxyTrackData
                 Dim ErrMsg As String = ""
                 If GalaxySqlServerOK(conn, ErrMsg) Then
                     Using dispCmd As SqlCommand = CreateCommand("spLogInventoryObservation", conn)
-                        dispCmd.Parameters.Add(New SqlParameter("@InventoryId", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, invntryMsg.InventoryId))
-                        dispCmd.Parameters.Add(New SqlParameter("@SerialNumber", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, invntryMsg.SerialNumber))
-                        dispCmd.Parameters.Add(New SqlParameter("@ModelNumber", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, invntryMsg.ModelNumber))
+                        dispCmd.Parameters.Add(New SqlParameter("@InventoryId", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, invntryMsg.InventoryId))
+                        dispCmd.Parameters.Add(New SqlParameter("@SerialNumber", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, invntryMsg.SerialNumber))
+                        dispCmd.Parameters.Add(New SqlParameter("@ModelNumber", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, invntryMsg.ModelNumber))
                         dispCmd.Parameters.Add(New SqlParameter("@Quantity", invntryMsg.Quantity))
-                        dispCmd.Parameters.Add(New SqlParameter("@Location", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, "", DataRowVersion.Default, invntryMsg.Location))
+                        dispCmd.Parameters.Add(New SqlParameter("@Location", SqlDbType.VarChar, STN_NAMED_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, invntryMsg.Location))
                         dispCmd.Parameters.Add(New SqlParameter("@ScanTimestamp", invntryMsg.ScanTimestamp))
                         RetVal = (dispCmd.ExecuteNonQuery() = 1)
                     End Using
@@ -346,6 +353,7 @@ Public Class GalaxyTrackData
     End Sub
     Private Shared Function GalaxySqlServerOK(conn As IDbConnection, Optional ByRef ErrMsg As String = "") As Boolean
         Dim RetVal As Boolean = True
+        Dim ConnectionString As String = conn.ConnectionString
         Try
             conn.Open()
             RetVal = (conn.State = System.Data.ConnectionState.Open)
@@ -354,7 +362,6 @@ Public Class GalaxyTrackData
             ErrMsg = ex.Message
             logger.LogItem(LogLevel.Error, "GalaxySqlServerOK failed: {0}", ex.Message)
         End Try
-        Dim ConnectionString As String = conn.ConnectionString
         If String.Compare(ConnectionString, App.Configuration.GalaxySqlDataServer, True) = 0 Then
             UpdateGalaxyDbConnectionState(RetVal, ErrMsg)
         ElseIf String.Compare(ConnectionString, App.Configuration.PRIVENORSqlDataServer, True) = 0 Then

@@ -25,7 +25,7 @@ Public Class GalaxyTrackHostService
         _ScanMgr = ScanMgr
         ' The handlers are attached before Start so that events raised while the manager starts
         ' are not missed.
-        AddHandler _ScanMgr.StationUpdated, AddressOf onStationUpdated
+        AddHandler _ScanMgr.StationModified, AddressOf onStationUpdated
         AddHandler _ScanMgr.StationConnected, AddressOf onStationConnected
         AddHandler _ScanMgr.StationAdded, AddressOf onStationAdded
         AddHandler _ScanMgr.StationConnectionStatusChanged, AddressOf onStationConnectionStatusChanged
@@ -65,7 +65,7 @@ Public Class GalaxyTrackHostService
 
     Public Function GetDatabaseStatus() As List(Of DatabaseStatus) Implements IGalaxyTrackHostService.GetDatabaseStatus
         If _ScanMgr IsNot Nothing Then
-            Return _ScanMgr.GetDatabaseStatuses
+            Return _ScanMgr.GetDatabaseStatus
         End If
 
         Return Nothing
@@ -78,8 +78,8 @@ Public Class GalaxyTrackHostService
     Private Sub onCallbackReceiveStationUpdate(eventCode As Integer, stationInfo As StationInfo)
         'send a callback from the service to all clients
         For Each stationInfoCallback In _Callbacks
-            ' Only a CommunicationException drops a client. Any other exception stops the loop and
-            ' reaches the event source.
+            ' A failed channel drops a client: a CommunicationException, or under Mono an
+            ' ObjectDisposedException. Any other exception stops the loop and reaches the event source.
             Try
                 Select Case eventCode
                     Case 0
@@ -93,7 +93,7 @@ Public Class GalaxyTrackHostService
                     Case 4
                         stationInfoCallback.onStationUpdated(stationInfo)
                 End Select
-            Catch ex As CommunicationException
+            Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is ObjectDisposedException
                 Logger.Log(Logger.LogLevel.Error, String.Format(My.Resources.Exception_ServiceCommunication, ex.GetType.ToString, ex.Message))
                 toBeRemoved.Add(stationInfoCallback)
             End Try
@@ -119,7 +119,7 @@ Public Class GalaxyTrackHostService
         For Each stationInfoCallback In _Callbacks
             Try
                 stationInfoCallback.onDatabaseEvent(dbStatus)
-            Catch ex As CommunicationException
+            Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is ObjectDisposedException
                 toBeRemoved.Add(stationInfoCallback)
                 Logger.Log(Logger.LogLevel.Error, String.Format(My.Resources.Exception_ServiceCommunication, ex.GetType.ToString, ex.Message))
             End Try

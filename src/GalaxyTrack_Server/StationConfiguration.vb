@@ -44,6 +44,19 @@ Public Class StationConfiguration
     Property SQLIxreLiaPassword As String
 
     ''' <summary>
+    ''' The connection strings of the primary and the fallback database, which GalaxyTrackData
+    ''' compares with a connection's to tell the two apart. They are functions, so the provider
+    ''' does not store them among the settings.
+    ''' </summary>
+    Public Function GalaxySqlDataServer() As String
+        Return App2.ConnectionStrings.GetConnectionString()
+    End Function
+
+    Public Function PRIVENORSqlDataServer() As String
+        Return App2.ConnectionStrings.GetFallbackConnectionString()
+    End Function
+
+    ''' <summary>
     ''' Sets every setting to its default. These values match the Default constants above, so change
     ''' both together.
     ''' </summary>

@@ -34,6 +34,15 @@ Public Class StationManager
 
   Protected mShutdownInProgress As Boolean
 
+  Private Shared ReadOnly mInstance As New StationManager
+
+  ''' <summary>
+  ''' Returns the sole instance of the station manager
+  ''' </summary>
+  Public Shared Function GetInstance() As StationManager
+    Return mInstance
+  End Function
+
   Protected mDBMgr As DBManager
   Protected mStnInfoList As New List(Of StationInfo)
   Protected mUpdateStationList As New ManualResetEvent(False)
@@ -72,6 +81,8 @@ Public Class StationManager
   Protected Overrides Sub ThreadMain()
     Dim bRunning As Boolean
     Dim bRC As Boolean
+
+    InitManager()
 
     bRC = False
     bRunning = False
@@ -137,9 +148,9 @@ Public Class StationManager
       bRC = False
 
     Else
-      AddHandler GalaxyTrackData.ClientStatusUpdated, AddressOf OnClientStatusUpdated
+      AddHandler GalaxyTrackData.ClientStatusUpdate, AddressOf OnClientStatusUpdated
       AddHandler GalaxyTrackData.ClientTransactionReceived, AddressOf OnClientTransactionReceived
-      AddHandler GalaxyTrackData.ClientConnectionChange, AddressOf OnClientConnectionChanged
+      AddHandler GalaxyTrackData.ClientConnectionChanged, AddressOf OnClientConnectionChanged
 
 
       ' The timer fires every 5 s on a pool thread and only signals the manager thread. An idle
@@ -162,9 +173,9 @@ Public Class StationManager
 
     ' Client handlers are detached first so none can look up stations or request a reload while
     ' the list is emptied.
-    RemoveHandler GalaxyTrackData.ClientStatusUpdated, AddressOf OnClientStatusUpdated
+    RemoveHandler GalaxyTrackData.ClientStatusUpdate, AddressOf OnClientStatusUpdated
     RemoveHandler GalaxyTrackData.ClientTransactionReceived, AddressOf OnClientTransactionReceived
-    RemoveHandler GalaxyTrackData.ClientConnectionChange, AddressOf OnClientConnectionChanged
+    RemoveHandler GalaxyTrackData.ClientConnectionChanged, AddressOf OnClientConnectionChanged
 
     CloseAllStations()
 
@@ -235,7 +246,6 @@ Public Class StationManager
                 StnInfo.StnMaster.StationAlias = StnNewCfg.StationAlias
                 RaiseEvent StationModified(StnInfo)
               End If
-              RaiseEvent StationModified(StnInfo)
               bFound = True
               Exit For
             End If

@@ -23,6 +23,7 @@ Public Class SvcMain
 
         'Add an event source for this server
         Me.EventLog.Source = EVENTLOGGER_SOURCE
+        Me.EventLog.Log = EVENTLOGGER_LOGNAME
 
         'Register this event log source to the eventlog
         If Not System.Diagnostics.EventLog.SourceExists(EVENTLOGGER_SOURCE) Then

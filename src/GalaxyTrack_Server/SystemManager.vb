@@ -63,6 +63,7 @@ Public Class SystemManager
 
   Public Event StationAdded As StationManager.StationUpdateDelegate
   Public Event StationModified As StationManager.StationUpdateDelegate
+  Public Event StationConnected As StationManager.StationUpdateDelegate
   Public Event StationRemoved As StationManager.StationUpdateDelegate
   Public Event StationConnectionStatusChanged As StationManager.StationConnectionStatusChangedDelegate
   Public Event StationStatusChanged As StationManager.StationStatusChangedDelegate
@@ -99,7 +100,7 @@ Public Class SystemManager
 
     ' Set up our event handlers for database can't connect
     AddHandler GalaxyTrackData.GalaxySqlConnectionStateChange, AddressOf GalaxySqlConnectionStateChangedCallback
-    AddHandler GalaxyTrackData.MSPASSqlConnectionStateChange, AddressOf MSPASconnectionStateChangedCallback
+    AddHandler GalaxyTrackData.MSPASqlConnectionStateChange, AddressOf MSPASconnectionStateChangedCallback
 
 
     ' Return True if the connections are OK
@@ -126,7 +127,7 @@ Public Class SystemManager
   Public Function GetAllStations() As System.Collections.Generic.List(Of StationInfo)
     ' mStnMgr stays Nothing until InitManager runs, so callers get an empty list instead.
     If mStnMgr IsNot Nothing Then
-      Return mStnMgr.GetAllStations
+      Return mStnMgr.GetStationList
     Else
       Return New List(Of StationInfo)
     End If
@@ -162,6 +163,7 @@ Public Class SystemManager
 
   Public Sub mStnMgr_StationConnectionStatusChanged(ByVal StnInfo As StationInfo)
     RaiseEvent StationConnectionStatusChanged(StnInfo)
+    If StnInfo.StnStatus.IsOnLine Then RaiseEvent StationConnected(StnInfo)
   End Sub
 
   Public Sub mStnMgr_StationStatusChanged(ByVal StnInfo As StationInfo)

@@ -12,10 +12,37 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")> _
+        Public ReadOnly Property AllowInitialRun() As Boolean
+            Get
+                Return CType(Me("AllowInitialRun"), Boolean)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")> _
+        Public ReadOnly Property DatabasePurge_DisableTimer() As Boolean
+            Get
+                Return CType(Me("DatabasePurge_DisableTimer"), Boolean)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("1000")> _
+        Public ReadOnly Property Db_PurgeBatchSize() As Integer
+            Get
+                Return CType(Me("Db_PurgeBatchSize"), Integer)
+            End Get
+        End Property
     End Class
 End Namespace
 
-Namespace App2
+Namespace My
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
