@@ -38,15 +38,9 @@ Namespace SqlServerStandIn
         Public HasCount As Boolean
     End Class
 
-    Public Class ProcedureParameter
-        Public Name As String
-        Public HasDefault As Boolean
-        Public DefaultValue As Object
-    End Class
-
     Public Class StoredProcedure
         Public Name As String
-        Public ReadOnly Parameters As New List(Of ProcedureParameter)
+        Public ReadOnly Parameters As New List(Of String)
         Public Body As String
     End Class
 
@@ -159,7 +153,7 @@ Namespace SqlServerStandIn
         ''' Runs a batch: a CREATE PROCEDURE, or statements whose results go to Sink.
         ''' </summary>
         Public Sub ExecuteBatch(Text As String, Variables As Dictionary(Of String, Object), Sink As Action(Of StatementResult))
-            Text = Regex.Replace(Regex.Replace(Text, "/\*.*?\*/", " ", Options), "--[^\r\n]*", "")
+            Text = Regex.Replace(Text, "--[^\r\n]*", "")
             Dim M As Match = Regex.Match(Text, "^\s*CREATE\s+PROC(?:EDURE)?\s+(?:\[?dbo\]?\.)?\[?(\w+)\]?(.*?)\bAS\b(.*)$", Options)
             If M.Success Then
                 Engine.AddProcedure(Catalog, ParseProcedure(M.Groups(1).Value, M.Groups(2).Value, M.Groups(3).Value))
@@ -174,27 +168,20 @@ Namespace SqlServerStandIn
         End Sub
 
         ''' <summary>
-        ''' Runs a stored procedure with arguments given by name, or without a name by place, and
-        ''' returns its variables as they end.
+        ''' Runs a stored procedure with arguments given by name and returns its variables as they end.
         ''' </summary>
         Public Function ExecuteProcedure(Name As String, Arguments As List(Of KeyValuePair(Of String, Object)), Sink As Action(Of StatementResult)) As Dictionary(Of String, Object)
             Dim Procedure As StoredProcedure = Engine.FindProcedure(Catalog, Name)
             Dim Variables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             For Each Argument In Arguments
-                If Argument.Key <> "" AndAlso Not Procedure.Parameters.Exists(Function(P) String.Equals(P.Name, Argument.Key, StringComparison.OrdinalIgnoreCase)) Then
+                If Not Procedure.Parameters.Contains(Argument.Key, StringComparer.OrdinalIgnoreCase) Then
                     Throw New SqlServerError(8145, String.Format("{0} is not a parameter for procedure {1}.", Argument.Key, Procedure.Name))
                 End If
+                Variables(Argument.Key) = Argument.Value
             Next
-            For i As Integer = 0 To Procedure.Parameters.Count - 1
-                Dim Parameter As ProcedureParameter = Procedure.Parameters(i)
-                Dim Found As Integer = Arguments.FindIndex(Function(A) String.Equals(A.Key, Parameter.Name, StringComparison.OrdinalIgnoreCase))
-                If Found < 0 AndAlso i < Arguments.Count AndAlso Arguments(i).Key = "" Then Found = i
-                If Found >= 0 Then
-                    Variables(Parameter.Name) = Arguments(Found).Value
-                ElseIf Parameter.HasDefault Then
-                    Variables(Parameter.Name) = Parameter.DefaultValue
-                Else
-                    Throw New SqlServerError(201, String.Format("Procedure or function '{0}' expects parameter '{1}', which was not supplied.", Procedure.Name, Parameter.Name))
+            For Each Parameter As String In Procedure.Parameters
+                If Not Variables.ContainsKey(Parameter) Then
+                    Throw New SqlServerError(201, String.Format("Procedure or function '{0}' expects parameter '{1}', which was not supplied.", Procedure.Name, Parameter))
                 End If
             Next
             ' A SET in a procedure lasts until the procedure returns.
@@ -211,27 +198,14 @@ Namespace SqlServerStandIn
 
         Private Shared Function ParseProcedure(Name As String, ParameterText As String, Body As String) As StoredProcedure
             Dim Procedure As New StoredProcedure With {.Name = Name}
-            ParameterText = ParameterText.Trim()
-            If ParameterText.StartsWith("(") AndAlso ParameterText.EndsWith(")") Then ParameterText = ParameterText.Substring(1, ParameterText.Length - 2)
-            ' Commas inside a type, as in DECIMAL(10,2), do not divide parameters.
-            For Each Declaration As String In Regex.Split(ParameterText, ",(?![^(]*\))")
-                Dim M As Match = Regex.Match(Declaration.Trim(), "^(@\w+)\s+[^=]+?(?:=\s*(.+?))?(?:\s+OUT(?:PUT)?)?$", Options)
-                If Not M.Success Then Continue For
-                Dim Parameter As New ProcedureParameter With {.Name = M.Groups(1).Value, .HasDefault = M.Groups(2).Success}
-                If Parameter.HasDefault Then Parameter.DefaultValue = Literal(M.Groups(2).Value)
-                Procedure.Parameters.Add(Parameter)
+            For Each Parameter As Match In Regex.Matches(ParameterText, "@\w+")
+                Procedure.Parameters.Add(Parameter.Value)
             Next
             Dim Block As Match = Regex.Match(Body.Trim(), "^BEGIN\b(.*)\bEND$", Options)
             Procedure.Body = If(Block.Success, Block.Groups(1).Value, Body)
             Return Procedure
         End Function
 
-        Private Shared Function Literal(Text As String) As Object
-            Text = Text.Trim()
-            If Text.Equals("NULL", StringComparison.OrdinalIgnoreCase) Then Return DBNull.Value
-            If Text.StartsWith("'") Then Return Text.Substring(1, Text.Length - 2).Replace("''", "'")
-            Return Double.Parse(Text, CultureInfo.InvariantCulture)
-        End Function
 
         ''' <summary>
         ''' Divides a batch at the semicolons outside quotes.

@@ -71,7 +71,6 @@ Namespace SqlServerStandIn
         Int4
         Int8
         Bit
-        Float
         DateTime
         NVarChar
         VarBinary
@@ -326,7 +325,6 @@ Namespace SqlServerStandIn
             Dim T As String = If(DeclaredType, "").ToUpperInvariant()
             If T = "" AndAlso Sample IsNot Nothing Then
                 If TypeOf Sample Is Long OrElse TypeOf Sample Is Integer Then Return ValueKind.Int8
-                If TypeOf Sample Is Double Then Return ValueKind.Float
                 If TypeOf Sample Is Byte() Then Return ValueKind.VarBinary
             End If
             Select Case True
@@ -337,7 +335,6 @@ Namespace SqlServerStandIn
                 Case T.Contains("BIT") : Return ValueKind.Bit
                 Case T.Contains("DATE") : Return ValueKind.DateTime
                 Case T.Contains("BINARY") : Return ValueKind.VarBinary
-                Case T.Contains("FLOAT"), T.Contains("REAL"), T.Contains("DECIMAL"), T.Contains("NUMERIC") : Return ValueKind.Float
                 Case Else : Return ValueKind.NVarChar
             End Select
         End Function
@@ -363,9 +360,9 @@ Namespace SqlServerStandIn
             P.IsDefault = (Status And 2) = 2
             Dim Type As Byte = Reader.Byte()
             Select Case Type
-                Case &H26, &H68, &H6D, &H6F  ' INTN, BITN, FLTN, DATETIMN
+                Case &H26, &H68, &H6F  ' INTN, BITN, DATETIMN
                     Dim Size As Byte = Reader.Byte()
-                    P.Kind = If(Type = &H68, ValueKind.Bit, If(Type = &H6D, ValueKind.Float, If(Type = &H6F, ValueKind.DateTime, CType(Array.IndexOf(New Byte() {1, 2, 4, 8}, Size), ValueKind))))
+                    P.Kind = If(Type = &H68, ValueKind.Bit, If(Type = &H6F, ValueKind.DateTime, CType(Array.IndexOf(New Byte() {1, 2, 4, 8}, Size), ValueKind)))
                     Dim Data As Byte() = Reader.Bytes(Reader.Byte())
                     P.Value = If(Data.Length = 0, DBNull.Value, DecodeFixed(Type, Data))
                 Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD  ' (N)VARCHAR, (N)CHAR, VARBINARY, BINARY
@@ -390,9 +387,7 @@ Namespace SqlServerStandIn
         Private Shared Function DecodeFixed(Type As Byte, Data As Byte()) As Object
             Select Case Type
                 Case &H68 : Return Data(0) <> 0
-                Case &H6D : Return If(Data.Length = 4, CDbl(BitConverter.ToSingle(Data, 0)), BitConverter.ToDouble(Data, 0))
                 Case &H6F
-                    If Data.Length = 4 Then Return New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(Data, 0)).AddMinutes(BitConverter.ToUInt16(Data, 2))
                     Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(Data, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(Data, 4) * 10 / 3.0))
                 Case Else
                     Select Case Data.Length
@@ -542,7 +537,6 @@ Namespace SqlServerStandIn
                 Case ValueKind.Int4 : Bytes(&H26, 4)
                 Case ValueKind.Int8 : Bytes(&H26, 8)
                 Case ValueKind.Bit : Bytes(&H68, 1)
-                Case ValueKind.Float : Bytes(&H6D, 8)
                 Case ValueKind.DateTime : Bytes(&H6F, 8)
                 Case ValueKind.NVarChar
                     Bytes(&HE7)
@@ -566,7 +560,6 @@ Namespace SqlServerStandIn
                 Case ValueKind.Int4 : Encoded = BitConverter.GetBytes(Convert.ToInt32(Item))
                 Case ValueKind.Int8 : Encoded = BitConverter.GetBytes(Convert.ToInt64(Item))
                 Case ValueKind.Bit : Encoded = {CByte(If(Convert.ToBoolean(Item), 1, 0))}
-                Case ValueKind.Float : Encoded = BitConverter.GetBytes(Convert.ToDouble(Item, CultureInfo.InvariantCulture))
                 Case ValueKind.DateTime
                     ' Days since 1900-01-01, then the time of day in 1/300 seconds.
                     Dim Moment As Date = Convert.ToDateTime(Item, CultureInfo.InvariantCulture)
