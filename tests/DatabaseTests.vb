@@ -17,8 +17,8 @@ Public Class DatabaseTests
     <Fact>
     Public Sub StationsInsertedThroughSqlClientComeBackFromGetStationList()
         For Each Number As String In {"1", "2"}
-            StandIn.Scalar("GalaxyTrack", "INSERT INTO StationMaster (StationName, StationEmail, MasterName, ReaderId) VALUES (@p0, @p1, 'North', @p2)",
-                           "Gate " & Number, "gate" & Number & "@example.com", "10.1.0." & Number)
+            StandIn.Scalar("GalaxyTrack", "INSERT INTO StationMaster (StationName, StationEmail, MasterName, ReaderId) VALUES (@p0, @p1, @p2, @p3)",
+                           "Gate " & Number, "gate" & Number & "@example.com", "North", "10.1.0." & Number)
         Next
         Dim Gate2 As StationMaster = Db.GetStationList().Single(Function(S) S.Name = "Gate 2")
         Assert.Equal("gate2@example.com", Gate2.Description)
@@ -51,7 +51,7 @@ Public Class DatabaseTests
         Dim Message As String = "Disk full " & Guid.NewGuid().ToString()
         Assert.True(Db.LogEvent(Date.Now, "Error", Message))
         Assert.True(Db.LogEvent(Date.Now, "Error", Message))
-        Assert.Equal(2, StandIn.Count("GalaxyTrack", "SELECT COUNT(*) FROM EventLog WHERE LogMessage = @p0 AND LogLevel = 'Error'", Message))
+        Assert.Equal(2, StandIn.Count("GalaxyTrack", "SELECT COUNT(*) FROM EventLog WHERE LogMessage = @p0 AND LogLevel = @p1", Message, "Error"))
     End Sub
 
     <Fact>
@@ -62,8 +62,8 @@ Public Class DatabaseTests
         Dim Plain As New TagObservation With {.Timestamp = Date.Now, .TagID = TagID, .StationName = "Gate 1", .ReaderId = 3, .Antenna = 1, .Result = 0}
         Assert.True(Db.InsertTagObservation(Parsed))
         Assert.True(Db.InsertTagObservation(Plain))
-        Assert.Equal(123456789012L, CLng(StandIn.Scalar("GalaxyTrack", "SELECT TagSerialNumber FROM TagObservationLog WHERE TagID = @p0 AND TagType = 7 AND TagSeqNum = 4 AND TagHash = 99", TagID)))
-        Assert.Equal(1, StandIn.Count("GalaxyTrack", "SELECT COUNT(*) FROM TagObservationLog WHERE TagID = @p0 AND TagType IS NULL AND Antenna = 1", TagID))
+        Assert.Equal(123456789012L, CLng(StandIn.Scalar("GalaxyTrack", "SELECT TagSerialNumber FROM TagObservationLog WHERE TagID = @p0 AND TagType = @p1 AND TagSeqNum = @p2 AND TagHash = @p3", TagID, 7, 4, 99)))
+        Assert.Equal(1, StandIn.Count("GalaxyTrack", "SELECT COUNT(*) FROM TagObservationLog WHERE TagID = @p0 AND TagType IS NULL AND Antenna = @p1", TagID, 1))
 
         Using StandIn.Down(Primary:=True)
             Assert.False(Db.InsertTagObservation(Plain))

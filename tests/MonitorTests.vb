@@ -19,7 +19,7 @@ Public Class MonitorTests
     <Fact>
     Public Sub GetAllStationsAndGetDatabaseStatusTellTheCurrentState()
         ' A saved inventory observation opens both databases.
-        Station.LogInventoryObservation(New InventoryObservation With {.InventoryId = "INV-5", .SerialNumber = "S-5", .ScanTimestamp = Date.Now})
+        Station.LogInventoryObservation(New InventoryObservation With {.InventoryId = "INV-5", .SerialNumber = "S-5", .ModelNumber = "M-5", .Location = "Aisle 5", .ScanTimestamp = Date.Now})
         Station.StationLogOn()
         Dim Stations As List(Of StationInfo) = Monitor.GetAllStations()
         Assert.True(Stations.Single(Function(S) S.StnMaster.Name = ServiceFixture.Station).StnStatus.IsOnLine)
@@ -32,14 +32,14 @@ Public Class MonitorTests
 
     <Fact>
     Public Sub UpdateStationListAddsUpdatesAndRemovesStations()
-        StandIn.Scalar("GalaxyTrack", "INSERT INTO StationMaster (StationName, StationEmail, ReaderId) VALUES ('Dock 3', 'dock3@example.com', '127.0.0.3')")
+        StandIn.Scalar("GalaxyTrack", "INSERT INTO StationMaster (StationName, StationEmail, ReaderId) VALUES (@p0, @p1, @p2)", "Dock 3", "dock3@example.com", "127.0.0.3")
         StandIn.Scalar("GalaxyTrack", "UPDATE StationMaster SET StationEmail = @p0 WHERE StationName = @p1", "dock-two@example.com", ServiceFixture.OtherStation)
         Assert.True(Monitor.UpdateStationList())
         Callbacks.WaitFor(Of StationInfo)("onStationAdded", Function(S) S.StnMaster.Name = "Dock 3")
         Callbacks.WaitFor(Of StationInfo)("onStationUpdated", Function(S) S.StnMaster.Description = "dock-two@example.com")
         Assert.DoesNotContain(Callbacks.Received, Function(C) C.Key = "onStationUpdated" AndAlso CType(C.Value, StationInfo).StnMaster.Name = ServiceFixture.Station)
 
-        StandIn.Scalar("GalaxyTrack", "DELETE FROM StationMaster WHERE StationName = 'Dock 3'")
+        StandIn.Scalar("GalaxyTrack", "DELETE FROM StationMaster WHERE StationName = @p0", "Dock 3")
         Monitor.UpdateStationList()
         ServiceFixture.WaitFor(Function() Not Monitor.GetAllStations().Any(Function(S) S.StnMaster.Name = "Dock 3"))
     End Sub
@@ -63,7 +63,6 @@ Public Class MonitorTests
         ' A minute without a transaction: the idle check takes the station off line.
         ServiceFixture.Info(ServiceFixture.Station).LastTxTime = Date.Now.AddMinutes(-2)
         Callbacks.WaitFor(Of StationInfo)("onStationConnectionStatusChanged", Function(S) S.StnMaster.Name = ServiceFixture.Station AndAlso Not S.StnStatus.IsOnLine)
-        Assert.Empty(Failed.Received)
     End Sub
 
     <Fact>

@@ -27,13 +27,13 @@ Public Class StationCallTests
 
     <Fact>
     Public Sub AnUnknownCallerAndADownDatabaseGetTheirErrors()
-        StandIn.Scalar("GalaxyTrack", "UPDATE StationMaster SET ReaderId = '127.0.0.9' WHERE StationName = @p0", ServiceFixture.Station)
+        StandIn.Scalar("GalaxyTrack", "UPDATE StationMaster SET ReaderId = @p0 WHERE StationName = @p1", "127.0.0.9", ServiceFixture.Station)
         Try
             Dim Unknown As StationReply = Client.StationLogOn()
             Assert.Equal(ErrorCode.TAG_ID_NOT_FOUND_IN_DATABASE, Unknown.ErrCode)
             Assert.Contains("127.0.0.1", Unknown.ErrMsg)
         Finally
-            StandIn.Scalar("GalaxyTrack", "UPDATE StationMaster SET ReaderId = '127.0.0.1' WHERE StationName = @p0", ServiceFixture.Station)
+            StandIn.Scalar("GalaxyTrack", "UPDATE StationMaster SET ReaderId = @p0 WHERE StationName = @p1", "127.0.0.1", ServiceFixture.Station)
         End Try
         Using StandIn.Down(Primary:=True)
             Assert.Equal(ErrorCode.GALAXY_DB_CONNECTION_FAILED, Client.StationLogOn().ErrCode)
@@ -54,8 +54,8 @@ Public Class StationCallTests
         Dim TagObs As New TagObservation With {.Timestamp = Date.Now, .UserEpc96 = "3034F4D1C8000000000004D2", .UserId = New Byte() {1, 2, 3, 4},
                                                .StationName = ServiceFixture.Station, .ReaderId = 5, .Antenna = 2, .Power = 30, .Code1 = "True", .DeviceSerialNumber = Serial}
         Assert.Equal(ErrorCode.LOG_TAG_OBSERVATION_SUCCESS, Client.LogTagObservation(TagObs).ErrCode)
-        Assert.Equal(1, StandIn.Count("GalaxyTrack", "SELECT COUNT(*) FROM TagObservationLog WHERE DeviceSerialNumber = @p0 AND UserEpc96 = @p1 AND UserId = @p2 AND IsIdAuthentic = 1 AND ReaderId = 5 AND Power = 30",
-                                      Serial, TagObs.S_EPC96(), TagObs.UserId))
+        Assert.Equal(1, StandIn.Count("GalaxyTrack", "SELECT COUNT(*) FROM TagObservationLog WHERE DeviceSerialNumber = @p0 AND UserEpc96 = @p1 AND UserId = @p2 AND IsIdAuthentic = @p3 AND ReaderId = @p4 AND Power = @p5",
+                                      Serial, TagObs.S_EPC96(), TagObs.UserId, 1, 5, 30))
 
         ' The procedure has no default for the device's serial number.
         TagObs.DeviceSerialNumber = Nothing
@@ -65,7 +65,7 @@ Public Class StationCallTests
 
     <Fact>
     Public Sub LookupEPCTagBySerialNumberFindsKnownTagsOnly()
-        StandIn.Scalar("GalaxyTrack", "INSERT INTO EpcTag (SerialNumber, Epc) VALUES ('SN-100', '3034F4D1C800000000000064')")
+        StandIn.Scalar("GalaxyTrack", "INSERT INTO EpcTag (SerialNumber, Epc) VALUES (@p0, @p1)", "SN-100", "3034F4D1C800000000000064")
         Dim Found As TagLookupReply = Client.LookupEPCTagBySerialNumber("SN-100")
         Assert.Equal(ErrorCode.SUCCESS, Found.ErrCode)
         Assert.Equal("3034F4D1C800000000000064", Found.EPC)
@@ -81,10 +81,10 @@ Public Class StationCallTests
         Dim Single1 As InventoryObservation = Item("S-1")
         Single1.InventoryId = "INV-1"
         Assert.Equal(ErrorCode.LOG_INVENTORY_SUCCESS, Client.LogInventoryObservation(Single1).ErrCode)
-        Assert.Equal(1, StandIn.Count("Sage100DataWarehouse", "SELECT COUNT(*) FROM InventoryObservation WHERE InventoryId = 'INV-1' AND SerialNumber = 'S-1' AND Quantity = 3"))
+        Assert.Equal(1, StandIn.Count("Sage100DataWarehouse", "SELECT COUNT(*) FROM InventoryObservation WHERE InventoryId = @p0 AND SerialNumber = @p1 AND Quantity = @p2", "INV-1", "S-1", 3))
 
         Assert.Equal(ErrorCode.LOG_INVENTORY_SUCCESS, Client.LogInventory("INV-2", {Item("S-2"), Item("S-3")}).ErrCode)
-        Assert.Equal(2, StandIn.Count("Sage100DataWarehouse", "SELECT COUNT(*) FROM InventoryObservation WHERE InventoryId = 'INV-2' AND Location = 'Aisle 4'"))
+        Assert.Equal(2, StandIn.Count("Sage100DataWarehouse", "SELECT COUNT(*) FROM InventoryObservation WHERE InventoryId = @p0 AND Location = @p1", "INV-2", "Aisle 4"))
         Assert.Equal(ErrorCode.LOG_INVENTORY_SUCCESS_BUT_EMPTY_LIST, Client.LogInventory("INV-3", {}).ErrCode)
         Using StandIn.Down(Primary:=False)
             Assert.Equal(ErrorCode.LOG_INVENTORY_FAILED, Client.LogInventory("INV-4", {Item("S-4")}).ErrCode)

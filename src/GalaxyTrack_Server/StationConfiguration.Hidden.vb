@@ -1,10 +1,10 @@
 Namespace GalaxyTrack_Server
 Partial Public Class StationConfiguration
     ''' <summary>
-    ''' The list of settings to encrypt is hidden in this copy of the code: its place holds the
-    ''' name PROPERTIES_TO_ENCRYPT. The provider refuses a list that names no member, so this
-    ''' member bears that name. It holds nothing, so nothing is encrypted and the passwords stay as
-    ''' the settings file gives them. Private, so the provider does not store it as a setting.
+    ''' The code gives the list of settings to encrypt as the placeholder PROPERTIES_TO_ENCRYPT.
+    ''' The provider refuses a list that names no member, so this member bears that name. It
+    ''' holds nothing, so nothing is encrypted and the passwords stay as the settings file gives
+    ''' them. Private, so the provider does not store it as a setting.
     ''' </summary>
     Private PROPERTIES_TO_ENCRYPT As String
 End Class

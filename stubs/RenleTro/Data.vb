@@ -26,9 +26,8 @@ Namespace RenleTro.Data
         ''' A parameter whose type SqlClient infers from the value; Nothing becomes DBNull.
         ''' </summary>
         Public Function CreateParameter(Name As String, Value As Object) As SqlParameter
-            ' SqlClient has no unsigned types, so an unsigned value goes as the next wider signed one.
+            ' SqlClient has no unsigned types, so a UShort goes as the next wider signed one.
             If TypeOf Value Is UShort Then Value = CInt(Value)
-            If TypeOf Value Is UInteger Then Value = CLng(Value)
             Return New SqlParameter(Name, If(Value, DBNull.Value))
         End Function
 
