@@ -15,10 +15,10 @@ Public Class GalaxyTrackHostService
     Private ReadOnly _Callbacks As IList(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback) = New List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback)
     Private ReadOnly _ScanMgr As SystemManager
     ''' <summary>
-    ''' This list is Shared and is used by both notification methods. It is emptied at the end of
-    ''' each pass.
+    ''' This list is used by both notification methods, under the lock on _Callbacks. It is emptied
+    ''' at the end of each pass.
     ''' </summary>
-    Private Shared toBeRemoved As List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback) _
+    Private toBeRemoved As List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback) _
                                 = New List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback)
 
     Public Sub New(ScanMgr As SystemManager)
@@ -42,7 +42,9 @@ Public Class GalaxyTrackHostService
         ' A client that registers twice is added twice and then receives every notification twice.
         Dim callbackChannel = OperationContext.Current.GetCallbackChannel(Of IGalaxyTrackHostServiceCallback)()
         If callbackChannel IsNot Nothing Then
-            _Callbacks.Add(callbackChannel)
+            SyncLock _Callbacks
+                _Callbacks.Add(callbackChannel)
+            End SyncLock
         End If
     End Sub
 
@@ -77,63 +79,68 @@ Public Class GalaxyTrackHostService
     ''' </summary>
     Private Sub onCallbackReceiveStationUpdate(eventCode As Integer, stationInfo As StationInfo)
         'send a callback from the service to all clients
-        For Each stationInfoCallback In _Callbacks
-            ' A failed channel drops a client: a CommunicationException, or under Mono an
-            ' ObjectDisposedException. Any other exception stops the loop and reaches the event source.
-            Try
-                Select Case eventCode
-                    Case 0
-                        stationInfoCallback.onStationStatusChanged(stationInfo)
-                    Case 1
-                        stationInfoCallback.onStationConnected(stationInfo)
-                    Case 2
-                        stationInfoCallback.onStationAdded(stationInfo)
-                    Case 3
-                        stationInfoCallback.onStationConnectionStatusChanged(stationInfo)
-                    Case 4
-                        stationInfoCallback.onStationUpdated(stationInfo)
-                End Select
-            Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is ObjectDisposedException
-                Logger.Log(Logger.LogLevel.Error, String.Format(My.Resources.Exception_ServiceCommunication, ex.GetType.ToString, ex.Message))
-                toBeRemoved.Add(stationInfoCallback)
-            End Try
-        Next
-
-        ' Removal waits until the loop ends, because changing _Callbacks while enumerating it
-        ' throws InvalidOperationException.
-        If (toBeRemoved.Count > 0) Then
-            For Each stationInfoCallback In toBeRemoved
+        SyncLock _Callbacks
+            For Each stationInfoCallback In _Callbacks
+                ' A failed channel drops a client: a CommunicationException, a TimeoutException (a client
+                ' gone without closing), or under Mono an ObjectDisposedException. Any other exception
+                ' stops the loop and reaches the event source.
                 Try
-                    _Callbacks.Remove(stationInfoCallback)
-                Catch ex As Exception
+                    Select Case eventCode
+                        Case 0
+                            stationInfoCallback.onStationStatusChanged(stationInfo)
+                        Case 1
+                            stationInfoCallback.onStationConnected(stationInfo)
+                        Case 2
+                            stationInfoCallback.onStationAdded(stationInfo)
+                        Case 3
+                            stationInfoCallback.onStationConnectionStatusChanged(stationInfo)
+                        Case 4
+                            stationInfoCallback.onStationUpdated(stationInfo)
+                    End Select
+                Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException OrElse TypeOf ex Is ObjectDisposedException
+                    Logger.Log(Logger.LogLevel.Error, String.Format(My.Resources.Exception_ServiceCommunication, ex.GetType.ToString, ex.Message))
+                    toBeRemoved.Add(stationInfoCallback)
                 End Try
             Next
-            toBeRemoved.Clear()
-        End If
+
+            ' Removal waits until the loop ends, because changing _Callbacks while enumerating it
+            ' throws InvalidOperationException.
+            If (toBeRemoved.Count > 0) Then
+                For Each stationInfoCallback In toBeRemoved
+                    Try
+                        _Callbacks.Remove(stationInfoCallback)
+                    Catch ex As Exception
+                    End Try
+                Next
+                toBeRemoved.Clear()
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
     ''' This follows the same drop-on-failure rule as the station notifications.
     ''' </summary>
     Private Sub onDatabaseUpdate(ByVal dbStatus As DatabaseStatus)
-        For Each stationInfoCallback In _Callbacks
-            Try
-                stationInfoCallback.onDatabaseEvent(dbStatus)
-            Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is ObjectDisposedException
-                toBeRemoved.Add(stationInfoCallback)
-                Logger.Log(Logger.LogLevel.Error, String.Format(My.Resources.Exception_ServiceCommunication, ex.GetType.ToString, ex.Message))
-            End Try
-        Next
-
-        If (toBeRemoved.Count > 0) Then
-            For Each stationInfoCallback In toBeRemoved
+        SyncLock _Callbacks
+            For Each stationInfoCallback In _Callbacks
                 Try
-                    _Callbacks.Remove(stationInfoCallback)
-                Catch ex As Exception
+                    stationInfoCallback.onDatabaseEvent(dbStatus)
+                Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException OrElse TypeOf ex Is ObjectDisposedException
+                    toBeRemoved.Add(stationInfoCallback)
+                    Logger.Log(Logger.LogLevel.Error, String.Format(My.Resources.Exception_ServiceCommunication, ex.GetType.ToString, ex.Message))
                 End Try
             Next
-            toBeRemoved.Clear()
-        End If
+
+            If (toBeRemoved.Count > 0) Then
+                For Each stationInfoCallback In toBeRemoved
+                    Try
+                        _Callbacks.Remove(stationInfoCallback)
+                    Catch ex As Exception
+                    End Try
+                Next
+                toBeRemoved.Clear()
+            End If
+        End SyncLock
     End Sub
 
     Private Sub onStationUpdated(stationInfo As StationInfo)

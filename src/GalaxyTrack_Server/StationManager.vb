@@ -57,7 +57,9 @@ Public Class StationManager
   Public Function GetStationList() As List(Of StationInfo)
     Dim StnInfoList As List(Of StationInfo)
     StnInfoList = New List(Of StationInfo)
-    StnInfoList.AddRange(mStnInfoList)
+    SyncLock (mStnInfoList)
+      StnInfoList.AddRange(mStnInfoList)
+    End SyncLock
     Return StnInfoList
   End Function
 

@@ -169,6 +169,10 @@ Public Class SvcMain
         ' The stop entry is written before the system manager is stopped.
         Me.EventLog.WriteEntry("Service has been stopped.", EventLogEntryType.Information)
 
+        'Close both hosts that OnStart opened
+        mHost.Close()
+        mDataHost.Close()
+
         'Stop the system manager
         Dim stopped As Boolean = mSysMgr.Stop(True)
     End Sub
