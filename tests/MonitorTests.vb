@@ -1,4 +1,6 @@
 Imports System.ServiceModel
+Imports GalaxyTrack_Server
+Imports RenleTro.Threading
 Imports RenleTro.GalaxyTrack.IxreLia.Core
 Imports RenleTro.GalaxyTrack.MasterSpas.Core
 Imports Xunit
@@ -42,6 +44,21 @@ Public Class MonitorTests
         StandIn.Scalar("GalaxyTrack", "DELETE FROM StationMaster WHERE StationName = @p0", "Dock 3")
         Monitor.UpdateStationList()
         ServiceFixture.WaitFor(Function() Not Monitor.GetAllStations().Any(Function(S) S.StnMaster.Name = "Dock 3"))
+    End Sub
+
+    <Fact>
+    Public Sub StationsAddedAfterTheStationManagerStartedWithNoneComeWithUpdateStationList()
+        ' The station manager stopped and started again as the system manager does it, with a second
+        ' to read an empty table before the stations come back.
+        ThreadManager.Export(StationManager.GetInstance(), True)
+        StandIn.Scalar("GalaxyTrack", "DELETE FROM StationMaster")
+        ThreadManager.Import(StationManager.GetInstance())
+        Threading.Thread.Sleep(1000)
+        ServiceFixture.AddStations()
+        Monitor.UpdateStationList()
+        Callbacks.WaitFor(Of StationInfo)("onStationAdded", Function(S) S.StnMaster.Name = ServiceFixture.OtherStation)
+        Station.StationLogOn()
+        ServiceFixture.WaitFor(Function() ServiceFixture.Info(ServiceFixture.Station).StnStatus.IsOnLine)
     End Sub
 
     <Fact>

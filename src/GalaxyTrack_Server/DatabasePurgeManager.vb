@@ -117,6 +117,7 @@ Public Class DatabasePurgeManager
         Log(LogLevel.Debug, "Shutting Down " & Me.Name & " Manager")
 
         _Run.Reset()
+        _Timer.Dispose()
     End Sub
 
 #End Region

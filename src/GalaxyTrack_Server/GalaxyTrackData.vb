@@ -13,6 +13,7 @@ Public Class GalaxyTrackData
     Implements IGalaxyTrackData
     Private Shared _GalaxySQLConnectionIsOK As Boolean = False
     Private Shared _MSPASSQLConnectionIsOK As Boolean = False
+    Private Shared ReadOnly _ConnectionStateLock As New Object
 #Region "Events"
     Public Delegate Sub ClientConnectionChangeDelegate(StnMaster As StationMaster, IsLoggedOn As Boolean)
     Public Delegate Sub ClientStatusUpdatedDelegate(StnMaster As StationMaster, StnSatus As StationStatus)
@@ -133,6 +134,7 @@ Public Class GalaxyTrackData
                     Case Else
                         stnMstr = GetStationMaster(conn, clientID)
                         If stnMstr.IsError Then
+                            rpy = New StationReply(stnMstr.ErrCode, stnMstr.ErrMsg)
                             Exit Select
                         End If
                         rpy = New StationReply(stnMstr.Name, stnMstr.Description, stnMstr.StationID(), stnMstr.StationAlias, stnMstr.License)
@@ -213,6 +215,7 @@ Public Class GalaxyTrackData
             End Using
         Catch ex As Exception
             logger.LogItem(LogLevel.Error, "LookupEPCTagBySerialNumber failed: {0}", ex)
+            rpy = New TagLookupReply(ErrorCode.GENERAL_ERROR, ex.Message)
         End Try
         sw.Stop()
         logger.LogItem(LogLevel.Info, "LookupTagbySerialNumber {0}  STN {1} {2}", SerialNumber, clientID, sw.ElapsedMilliseconds)
@@ -239,6 +242,7 @@ Public Class GalaxyTrackData
             End Using
         Catch ex As Exception
             logger.LogItem(LogLevel.Error, "GetStationMaster failed: {0}", ex)
+            stnMstr = New StationMaster(ErrorCode.GENERAL_ERROR, ex.Message)
         End Try
         Return stnMstr
     End Function
@@ -340,16 +344,20 @@ Public Class GalaxyTrackData
         Return RetVal
     End Function
     Private Shared Sub UpdateGalaxyDbConnectionState(IsOK As Boolean, ErrMsg As String)
-        If _GalaxySQLConnectionIsOK <> IsOK Then
-            RaiseEvent GalaxySqlConnectionStateChange(IsOK, ErrMsg)
-            _GalaxySQLConnectionIsOK = IsOK
-        End If
+        SyncLock _ConnectionStateLock
+            If _GalaxySQLConnectionIsOK <> IsOK Then
+                RaiseEvent GalaxySqlConnectionStateChange(IsOK, ErrMsg)
+                _GalaxySQLConnectionIsOK = IsOK
+            End If
+        End SyncLock
     End Sub
     Private Shared Sub UpdatePRIVENORDbConnectionState(IsOK As Boolean, ErrMsg As String)
-        If _MSPASSQLConnectionIsOK <> IsOK Then
-            RaiseEvent MSPASqlConnectionStateChange(IsOK, ErrMsg)
-            _MSPASSQLConnectionIsOK = IsOK
-        End If
+        SyncLock _ConnectionStateLock
+            If _MSPASSQLConnectionIsOK <> IsOK Then
+                RaiseEvent MSPASqlConnectionStateChange(IsOK, ErrMsg)
+                _MSPASSQLConnectionIsOK = IsOK
+            End If
+        End SyncLock
     End Sub
     Private Shared Function GalaxySqlServerOK(conn As IDbConnection, Optional ByRef ErrMsg As String = "") As Boolean
         Dim RetVal As Boolean = True

@@ -178,6 +178,7 @@ Public Class StationManager
     RemoveHandler GalaxyTrackData.ClientStatusUpdate, AddressOf OnClientStatusUpdated
     RemoveHandler GalaxyTrackData.ClientTransactionReceived, AddressOf OnClientTransactionReceived
     RemoveHandler GalaxyTrackData.ClientConnectionChanged, AddressOf OnClientConnectionChanged
+    If Not mCheckForIdleStationsTimer Is Nothing Then mCheckForIdleStationsTimer.Dispose()
 
     CloseAllStations()
 
@@ -198,7 +199,8 @@ Public Class StationManager
     Try
       'Initialize the list of stations from the database.
       StnList = mDBMgr.GetStationList
-      ' An empty database list fails initialisation and leaves the current list untouched.
+      ' An empty database list leaves the current list untouched; stations added later come with
+      ' the next reload.
       If StnList.Count > 0 Then
         mStnInfoList = New List(Of StationInfo)
         For Each StnCfg As StationMaster In StnList
@@ -209,7 +211,7 @@ Public Class StationManager
         Next
         bRC = True
       Else
-        bRC = False
+        bRC = True
       End If
     Catch Ex As Exception
       Logger.LogMessage(LogLevel.Exception, "Error initializing receivers: {0}", Ex)

@@ -21,13 +21,17 @@ Public Class ServiceFixture
     Public Sub New()
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & EventLogDirectory)
         StandIn.PointAt(StandIn.Server.Port)
+        AddStations()
+        Service = New TestService()
+        Service.Begin()
+        WaitFor(Function() Info(OtherStation) IsNot Nothing)
+    End Sub
+
+    Public Shared Sub AddStations()
         For Each Row As String() In {New String() {Station, "127.0.0.1"}, New String() {OtherStation, "127.0.0.2"}}
             StandIn.Scalar("GalaxyTrack", "INSERT INTO StationMaster (StationName, StationEmail, MasterName, ReaderId, License) VALUES (@p0, @p1, @p2, @p3, @p4)",
                            Row(0), Row(0).Replace(" ", "").ToLower() & "@example.com", "East", Row(1), "LIC-" & Row(0))
         Next
-        Service = New TestService()
-        Service.Begin()
-        WaitFor(Function() Info(OtherStation) IsNot Nothing)
     End Sub
 
     ''' <summary>
