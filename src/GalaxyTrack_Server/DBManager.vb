@@ -49,9 +49,9 @@ Public Class DBManager
         Try
             Using cnx = GetConnection()
                 Dim cmd = GetCommand(qLogEvent, cnx)
-                Dim prm As SqlParameter = cmd.Parameters.Add(CreateParameter(PrmLogTimestamp, Timestamp, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmLogLevel, Level, SqlDbType.VarChar, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmLogMessage, Message, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmLogTimestamp, Timestamp, True))
+                cmd.Parameters.Add(CreateParameter(PrmLogLevel, Level, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmLogMessage, Message, SqlDbType.VarChar, True))
                 cnx.Open()
                 ' True only when the command reports the one row it writes.
                 Return cmd.ExecuteNonQuery = 1
@@ -66,10 +66,10 @@ Public Class DBManager
         Try
             Using cnx = GetConnection()
                 Dim cmd = GetCommand(qUpdateStation, cnx)
-                Dim prm As SqlParameter = cmd.Parameters.Add(CreateParameter(PrmStationDescription, StnInfo.Description, SqlDbType.VarChar, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmStationMaster, StnInfo.MasterName, SqlDbType.VarChar, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmStationAlias, StnInfo.StationAlias, SqlDbType.VarChar, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmStationName, StnInfo.Name, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationDescription, StnInfo.Description, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationMaster, StnInfo.MasterName, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationAlias, StnInfo.StationAlias, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationName, StnInfo.Name, SqlDbType.VarChar, True))
                 cnx.Open()
                 ' True only when the station's row was changed, so an unknown name returns False
                 ' without an error being logged.
@@ -93,7 +93,7 @@ Public Class DBManager
         Try
             Using cnx = GetConnection()
                 Dim cmd = GetCommand(qDeleteStation, cnx)
-                Dim prm As SqlParameter = cmd.Parameters.Add(CreateParameter(PrmStationName, Name, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationName, Name, SqlDbType.VarChar, True))
                 cnx.Open()
                 ' True only when exactly one row was deleted, so an unknown name returns False.
                 Return cmd.ExecuteNonQuery = 1
@@ -112,28 +112,28 @@ Public Class DBManager
                 Dim cmd As SqlCommand = GetCommand(qInsertTagOb, cnx)
 
                 'Setup parameters
-                Dim prm As SqlParameter = cmd.Parameters.Add(CreateParameter(PrmLogTimestamp, TagObs.Timestamp, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmTagID, TagObs.TagID, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmLogTimestamp, TagObs.Timestamp, True))
+                cmd.Parameters.Add(CreateParameter(PrmTagID, TagObs.TagID, SqlDbType.VarChar, True))
                 ' Without a parsed tag the four tag-detail columns are still bound, as DBNull, so
                 ' the command always receives the same parameter set.
                 If TagObs.ParsedTag IsNot Nothing Then
-                    prm = cmd.Parameters.Add(CreateParameter(PrmTagType, CUShort(TagObs.ParsedTag.TagType)))
-                    prm = cmd.Parameters.Add(CreateParameter(PrmTagSerialNumber, TagObs.ParsedTag.SerialNumber, True))
-                    prm = cmd.Parameters.Add(CreateParameter(PrmTagSeqNum, TagObs.ParsedTag.SequenceNumber, SqlDbType.SmallInt, True))
-                    prm = cmd.Parameters.Add(CreateParameter(PrmTagHash, TagObs.ParsedTag.Hash))
+                    cmd.Parameters.Add(CreateParameter(PrmTagType, CUShort(TagObs.ParsedTag.TagType)))
+                    cmd.Parameters.Add(CreateParameter(PrmTagSerialNumber, TagObs.ParsedTag.SerialNumber, True))
+                    cmd.Parameters.Add(CreateParameter(PrmTagSeqNum, TagObs.ParsedTag.SequenceNumber, SqlDbType.SmallInt, True))
+                    cmd.Parameters.Add(CreateParameter(PrmTagHash, TagObs.ParsedTag.Hash))
                 Else
-                    prm = cmd.Parameters.AddWithValue(PrmTagType, DBNull.Value)
-                    prm = cmd.Parameters.AddWithValue(PrmTagSerialNumber, DBNull.Value)
-                    prm = cmd.Parameters.AddWithValue(PrmTagSeqNum, DBNull.Value)
-                    prm = cmd.Parameters.AddWithValue(PrmTagHash, DBNull.Value)
+                    cmd.Parameters.AddWithValue(PrmTagType, DBNull.Value)
+                    cmd.Parameters.AddWithValue(PrmTagSerialNumber, DBNull.Value)
+                    cmd.Parameters.AddWithValue(PrmTagSeqNum, DBNull.Value)
+                    cmd.Parameters.AddWithValue(PrmTagHash, DBNull.Value)
                 End If
 
-                prm = cmd.Parameters.Add(CreateParameter(ObStation, TagObs.StationName, SqlDbType.VarChar, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmReaderId, TagObs.ReaderId))
-                prm = cmd.Parameters.Add(CreateParameter(PrmAntennaId, TagObs.Antenna))
-                prm = cmd.Parameters.Add(CreateParameter(PrmResult, TagObs.Result, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmToggle, TagObs.ErrorCode))
-                prm = cmd.Parameters.Add(CreateParameter(PrmCode1, TagObs.Code1, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(ObStation, TagObs.StationName, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmReaderId, TagObs.ReaderId))
+                cmd.Parameters.Add(CreateParameter(PrmAntennaId, TagObs.Antenna))
+                cmd.Parameters.Add(CreateParameter(PrmResult, TagObs.Result, True))
+                cmd.Parameters.Add(CreateParameter(PrmToggle, TagObs.ErrorCode))
+                cmd.Parameters.Add(CreateParameter(PrmCode1, TagObs.Code1, SqlDbType.VarChar, True))
 
                 LogMsg = cmd.CommandText
                 ' Captured before the connection opens, so a failure while connecting or executing
@@ -244,8 +244,8 @@ Public Class DBManager
             Using cnx = GetConnection()
                 Dim cmd = GetCommand(qUpdTagObPostDate, cnx)
                 ' The post date is stamped in UTC at the moment of the update.
-                Dim prm As SqlParameter = cmd.Parameters.Add(CreateParameter(PrmPostDate, Date.UtcNow, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmRecordId, RecordId))
+                cmd.Parameters.Add(CreateParameter(PrmPostDate, Date.UtcNow, True))
+                cmd.Parameters.Add(CreateParameter(PrmRecordId, RecordId))
                 cnx.Open()
                 ' True only when exactly one row matched RecordId, so an unknown id returns False.
                 Return cmd.ExecuteNonQuery = 1
@@ -261,10 +261,10 @@ Public Class DBManager
         Try
             Using cnx = GetConnection()
                 Dim cmd = GetCommand(qCreateNewStation, cnx)
-                Dim prm As SqlParameter = cmd.Parameters.Add(CreateParameter(PrmStationName, StnInfo.Name, SqlDbType.VarChar, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmStationDescription, StnInfo.Description, SqlDbType.VarChar, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmStationMaster, StnInfo.MasterName, SqlDbType.VarChar, True))
-                prm = cmd.Parameters.Add(CreateParameter(PrmStationAlias, StnInfo.StationAlias, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationName, StnInfo.Name, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationDescription, StnInfo.Description, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationMaster, StnInfo.MasterName, SqlDbType.VarChar, True))
+                cmd.Parameters.Add(CreateParameter(PrmStationAlias, StnInfo.StationAlias, SqlDbType.VarChar, True))
                 cnx.Open()
                 Return cmd.ExecuteNonQuery = 1
             End Using

@@ -68,8 +68,7 @@ Public Class StationManager
   ''' Only signals; the reload runs on the manager thread.
   ''' </summary>
   Public Sub UpdateStationList()
-    Dim R As Boolean
-    R = mUpdateStationList.Set
+    mUpdateStationList.Set()
   End Sub
 
 
@@ -106,15 +105,13 @@ Public Class StationManager
       ' waiting up to POLL_WAIT_TIME. A pending reload is therefore handled before shutdown is
       ' seen.
       If mUpdateStationList.WaitOne(POLL_WAIT_TIME, True) Then
-        Dim R As Boolean
         ' These are manual-reset events, so each stays signalled until reset. Resetting before the
         ' work means a Set raised during the work is kept for the next pass.
-        R = mUpdateStationList.Reset()
+        mUpdateStationList.Reset()
         ResetAllStations()
 
       ElseIf mCheckForIdleStationsEvent.WaitOne(POLL_WAIT_TIME, True) Then
-        Dim R As Boolean
-        R = mCheckForIdleStationsEvent.Reset()
+        mCheckForIdleStationsEvent.Reset()
         CheckForIdleStations()
 
       Else
@@ -473,8 +470,7 @@ Public Class StationManager
 
       OnStationStatusUpdate(StnInfo, StnNewStatus)
     Else
-      Dim R As Boolean
-      R = mUpdateStationList.Set
+      mUpdateStationList.Set()
     End If
   End Sub
 
@@ -487,8 +483,7 @@ Public Class StationManager
 
       StnInfo.StnMaster = StnCfg
     Else
-      Dim R As Boolean
-      R = mUpdateStationList.Set
+      mUpdateStationList.Set()
     End If
   End Sub
 
@@ -515,15 +510,13 @@ Public Class StationManager
         RaiseEvent StationConnectionStatusChanged(StnInfo)
       End If
     Else
-      Dim R As Boolean
-      R = mUpdateStationList.Set
+      mUpdateStationList.Set()
     End If
   End Sub
 
 
   Private Sub OnCheckForIdleStationsTimerElapsed(ByVal sender As Object, ByVal e As ElapsedEventArgs)
-    Dim R As Boolean
-    R = mCheckForIdleStationsEvent.Set()
+    mCheckForIdleStationsEvent.Set()
   End Sub
 End Class
 End Namespace

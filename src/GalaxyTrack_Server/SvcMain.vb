@@ -174,7 +174,7 @@ Public Class SvcMain
         mDataHost.Close()
 
         'Stop the system manager
-        Dim stopped As Boolean = mSysMgr.Stop(True)
+        mSysMgr.Stop(True)
     End Sub
 
 #End Region

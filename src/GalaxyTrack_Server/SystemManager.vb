@@ -78,13 +78,10 @@ Public Class SystemManager
     Dim [Handles](0) As System.Threading.WaitHandle
     ' The array holds one element, so WakeupIndex has to be 0.
     [Handles](WakeupIndex) = WakeupEvent
-    Dim WaitHandles() As System.Threading.WaitHandle = [Handles]
-
-    Dim Index As Integer
 
     ' The loop only ends once WakeupEvent is set, and ShutdownManager runs only after that.
     Do Until WakeupEvent.WaitOne(0, False)
-      Index = System.Threading.WaitHandle.WaitAny(WaitHandles)
+      System.Threading.WaitHandle.WaitAny([Handles])
     Loop
 
     ShutdownManager()
@@ -103,10 +100,10 @@ Public Class SystemManager
     AddHandler GalaxyTrackData.MSPASqlConnectionStateChange, AddressOf MSPASconnectionStateChangedCallback
 
 
-    ' Return True if the connections are OK
-    Dim GSConnect As Boolean = GalaxyTrackData.TestPrimarySqlConnection()
+    ' Test both connections; a change of their state reaches the handlers above
+    GalaxyTrackData.TestPrimarySqlConnection()
 
-    Dim MSPASConnect As Boolean = GalaxyTrackData.TestSecondarySqlConnection()
+    GalaxyTrackData.TestSecondarySqlConnection()
 
 
     mStnMgr = StationManager.GetInstance()
@@ -144,7 +141,7 @@ Public Class SystemManager
     ' Shutdown all our subcomponents
     Export(mStnMgr)
     Export(mPurgeMgr)
-    Dim Result As Boolean = Export(mStnMgr, True) 'force export of stations
+    Export(mStnMgr, True) 'force export of stations
   End Sub
 #End Region
 
