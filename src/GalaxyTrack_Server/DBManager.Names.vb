@@ -34,7 +34,7 @@ Partial Public Class DBManager
     Private Const ObReaderId As String = "ReaderId"
     Private Const ObAntenna As String = "Antenna"
     Private Const ObResult As String = "Result"
-    Private Const ObToggle As String = "ErrorCode"
+    Private Const ObErrorCode As String = "ErrorCode"
     Private Const ObCode1 As String = "Code1"
 
     'Parameters
@@ -53,7 +53,7 @@ Partial Public Class DBManager
     Private Const PrmReaderId As String = "@ReaderId"
     Private Const PrmAntennaId As String = "@Antenna"
     Private Const PrmResult As String = "@Result"
-    Private Const PrmToggle As String = "@ErrorCode"
+    Private Const PrmErrorCode As String = "@ErrorCode"
     Private Const PrmCode1 As String = "@Code1"
     Private Const PrmNumTrans As String = "@NumTrans"
     Private Const PrmPostDate As String = "@PostDate"

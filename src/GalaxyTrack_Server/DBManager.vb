@@ -132,7 +132,7 @@ Public Class DBManager
                 cmd.Parameters.Add(CreateParameter(PrmReaderId, TagObs.ReaderId))
                 cmd.Parameters.Add(CreateParameter(PrmAntennaId, TagObs.Antenna))
                 cmd.Parameters.Add(CreateParameter(PrmResult, TagObs.Result, True))
-                cmd.Parameters.Add(CreateParameter(PrmToggle, TagObs.ErrorCode))
+                cmd.Parameters.Add(CreateParameter(PrmErrorCode, TagObs.ErrorCode))
                 cmd.Parameters.Add(CreateParameter(PrmCode1, TagObs.Code1, SqlDbType.VarChar, True))
 
                 LogMsg = cmd.CommandText
@@ -189,7 +189,7 @@ Public Class DBManager
                             .Antenna = RenleTro.Tools.ValueTools.MakeInt32(reader.Item(ObAntenna), 0)
                             ' CInt also throws on DBNull, which ends the whole read.
                             .Result = CInt(reader.Item(ObResult))
-                            .ErrorCode = RenleTro.Tools.ValueTools.MakeInt32(reader.Item(ObToggle), 0)
+                            .ErrorCode = RenleTro.Tools.ValueTools.MakeInt32(reader.Item(ObErrorCode), 0)
                             .Code1 = RenleTro.Tools.ValueTools.MakeNotNothing(reader.Item(ObCode1), Nothing, False)
                         End With
                         UnpostedList.Add(tagob)
@@ -226,7 +226,7 @@ Public Class DBManager
                             .ReaderId = RenleTro.Tools.ValueTools.MakeInt32(reader.Item(ObReaderId), 0)
                             .Antenna = RenleTro.Tools.ValueTools.MakeInt32(reader.Item(ObAntenna), 0)
                             .Result = CInt(reader.Item(ObResult))
-                            .ErrorCode = RenleTro.Tools.ValueTools.MakeInt32(reader.Item(ObToggle), 0)
+                            .ErrorCode = RenleTro.Tools.ValueTools.MakeInt32(reader.Item(ObErrorCode), 0)
                             .Code1 = RenleTro.Tools.ValueTools.MakeNotNothing(reader.Item(ObCode1), Nothing, False)
                         End With
                     End If

@@ -16,7 +16,7 @@ Public Class GalaxyTrackData
     Private Shared ReadOnly _ConnectionStateLock As New Object
 #Region "Events"
     Public Delegate Sub ClientConnectionChangeDelegate(StnMaster As StationMaster, IsLoggedOn As Boolean)
-    Public Delegate Sub ClientStatusUpdatedDelegate(StnMaster As StationMaster, StnSatus As StationStatus)
+    Public Delegate Sub ClientStatusUpdatedDelegate(StnMaster As StationMaster, StnStatus As StationStatus)
     Public Delegate Sub ClientTransactionReceivedDelegate(StnMaster As StationMaster, TransactionType As String)
     Public Delegate Sub GalaxySqlConnectionStateChangeDelegate(IsOpen As Boolean, ErrMsg As String)
     Public Delegate Sub MSPASqlConnectionStateChangeDelegate(IsOpen As Boolean, ErrMsg As String)
@@ -28,7 +28,7 @@ Public Class GalaxyTrackData
     Public Shared Event MSPASqlConnectionStateChange As MSPASqlConnectionStateChangeDelegate
 #End Region
 
-#Region "IGalaxyTrackDate"
+#Region "IGalaxyTrackData"
     Public Function GetVersion() As String Implements IGalaxyTrackData.GetVersion
         Return My.Application.Info.Version.ToString()
     End Function
@@ -197,16 +197,16 @@ Public Class GalaxyTrackData
                 If GalaxySqlServerOK(conn, ErrMsg) Then
                     Select Case True
                         Case Else
-                            Dim ByteArr As String = Nothing
+                            Dim Epc As String = Nothing
                             Using cmd As SqlCommand = CreateCommand("spGetEpcTagBySerialNumber", conn)
                                 cmd.Parameters.AddWithValue("@SerialNumber", SerialNumber)
-                                ByteArr = CStr(cmd.ExecuteScalar())
-                                If ByteArr Is Nothing Then
+                                Epc = CStr(cmd.ExecuteScalar())
+                                If Epc Is Nothing Then
                                     rpy.ErrCode = ErrorCode.TAG_ID_NOT_FOUND_IN_DATABASE
                                     rpy.ErrMsg = ERR_MSG_TAG_NOT_FOUND_IN_DB
                                     Exit Select
                                 End If
-                                rpy = New TagLookupReply(ByteArr)
+                                rpy = New TagLookupReply(Epc)
                             End Using
                     End Select
                 Else
@@ -226,15 +226,15 @@ Public Class GalaxyTrackData
         Try
             Using cmd As SqlCommand = CreateCommand("spGetStationMaster", conn)
                 cmd.Parameters.Add(New SqlParameter("@ReaderId", SqlDbType.VarChar, STN_ALIAS_SIZE, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, stnAlias))
-                Using rPimMsg As SqlDataReader = cmd.ExecuteReader()
+                Using reader As SqlDataReader = cmd.ExecuteReader()
                     Select Case True
-                        Case rPimMsg.Read()
+                        Case reader.Read()
                             stnMstr = New StationMaster()
-                            stnMstr.Name = SanitizeString(TypeSafeGetFirstFromReader(rPimMsg, "StationName"), "Name", True)
-                            stnMstr.Description = SanitizeString(TypeSafeGetFirstFromReader(rPimMsg, "StationEmail"), "Description", True)
-                            stnMstr.StationID = SanitizeString(TypeSafeGetFirstFromReader(rPimMsg, "StationId"), "StationID", True)
-                            stnMstr.StationAlias = SanitizeString(TypeSafeGetFirstFromReader(rPimMsg, "ReaderId"), "Alias", True)
-                            stnMstr.License = SanitizeString(TypeSafeGetFirstFromReader(rPimMsg, "License"), "LICENSE", True)
+                            stnMstr.Name = SanitizeString(TypeSafeGetFirstFromReader(reader, "StationName"), "Name", True)
+                            stnMstr.Description = SanitizeString(TypeSafeGetFirstFromReader(reader, "StationEmail"), "Description", True)
+                            stnMstr.StationID = SanitizeString(TypeSafeGetFirstFromReader(reader, "StationId"), "StationID", True)
+                            stnMstr.StationAlias = SanitizeString(TypeSafeGetFirstFromReader(reader, "ReaderId"), "Alias", True)
+                            stnMstr.License = SanitizeString(TypeSafeGetFirstFromReader(reader, "License"), "LICENSE", True)
                         Case Else
                             stnMstr = New StationMaster(ErrorCode.TAG_ID_NOT_FOUND_IN_DATABASE, String.Format(ERR_MSG_NOT_FOUND_IN_DB, "Station Master Table", stnAlias, ERR_MSG_sp_StationLogon))
                     End Select
