@@ -57,26 +57,25 @@ Public Class StationConfiguration
     End Function
 
     ''' <summary>
-    ''' Sets every setting to its default. These values match the Default constants above, so change
-    ''' both together.
+    ''' Sets every setting to its default, the Default constants above.
     ''' </summary>
     Public Sub SetDefaults()
-        EventLogPurgeDays = 180
-        TagObservationLogPurgeDays = 366
+        EventLogPurgeDays = DefaultEventLogPurgeDays
+        TagObservationLogPurgeDays = DefaultTagObservationLogPurgeDays
 
         'Config RenleTro Settings
-        SQLDataSource = ".\SQLExpress"
-        SQLInitialCatalog = "GalaxyTrack"
-        SQLIntegratedSecurity = True
-        SQLUser = ""
-        SQLPassword = ""
+        SQLDataSource = DefaultSQLDataSource
+        SQLInitialCatalog = DefaultSQLInitialCatalog
+        SQLIntegratedSecurity = DefaultSQLIntegratedSecurity
+        SQLUser = DefaultSQLUser
+        SQLPassword = DefaultSQLPassword
 
         'Config IxreLia Settings
-        SQLIxreLiaDataSource = "192.168.5.24"
-        SQLIxreLiaInitialCatalog = "Sage100DataWarehouse"
-        SQLIxreLiaIntegratedSecurity = False
-        SQLIxreLiaUser = "GalaxyTrack"
-        SQLIxreLiaPassword = "<password>"
+        SQLIxreLiaDataSource = DefaultSQLIxreLiaDataSource
+        SQLIxreLiaInitialCatalog = DefaultSQLIxreLiaInitialCatalog
+        SQLIxreLiaIntegratedSecurity = DefaultSQLIxreLiaIntegratedSecurity
+        SQLIxreLiaUser = DefaultSQLIxreLiaUser
+        SQLIxreLiaPassword = DefaultSQLIxreLiaPassword
 
     End Sub
 

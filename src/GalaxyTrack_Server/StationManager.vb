@@ -9,14 +9,8 @@ Namespace GalaxyTrack_Server
 Public Class StationManager
   Inherits ThreadManager
 
-  ''' <summary>
-  ''' 50,000 ms, that is 50 s.
-  ''' </summary>
-  Private Const SND_COMMAND_TIMEOUT As Integer = 1000 * 50         ' milliseconds
-  ''' <summary>
-  ''' 45,000 ms, that is 45 s.
-  ''' </summary>
-  Private Const DELETE_RECORDS_TIMEOUT As Integer = 1000 * 45
+  Private Const SND_COMMAND_TIMEOUT As Integer = 50 * SECOND_MILLISECONDS         ' milliseconds
+  Private Const DELETE_RECORDS_TIMEOUT As Integer = 45 * SECOND_MILLISECONDS
 
 
   Public Delegate Sub StationUpdateDelegate(ByVal StnInfo As StationInfo)
