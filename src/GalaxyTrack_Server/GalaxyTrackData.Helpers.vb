@@ -96,10 +96,6 @@ Partial Public Class GalaxyTrackData
         Return Convert.ToString(Reader.GetValue(Ordinal))
     End Function
 
-    Private Shared Function VarBinary(Value As Byte()) As SqlBinary
-        Return _byteArray2SqlBinary(Value)
-    End Function
-
     Private Shared Function _byteArray2SqlBinary(Value As Byte()) As SqlBinary
         If Value Is Nothing Then Return SqlBinary.Null
         Return New SqlBinary(Value)

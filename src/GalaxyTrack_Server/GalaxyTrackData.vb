@@ -164,7 +164,7 @@ Public Class GalaxyTrackData
                 dispCmd.Parameters.Add(New SqlParameter("@Timestamp", TagObs.Timestamp))
                 dispCmd.Parameters.Add(New SqlParameter("@UserEpc96", SqlDbType.Binary, 12, ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, _byteArray2SqlBinary(TagObs.S_EPC96())))
                 If TagObs.UserId IsNot Nothing Then
-                    dispCmd.Parameters.Add(New SqlParameter("@UserId", SqlDbType.VarBinary, CInt(RFID_UID_LIMIT / 8), ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, VarBinary(TagObs.UserId())))
+                    dispCmd.Parameters.Add(New SqlParameter("@UserId", SqlDbType.VarBinary, CInt(RFID_UID_LIMIT / 8), ParameterDirection.Input, True, Nothing, Nothing, "", DataRowVersion.Default, _byteArray2SqlBinary(TagObs.UserId())))
                 Else
                     dispCmd.Parameters.Add(New SqlParameter("@UserId", DBNull.Value))
                 End If
