@@ -51,7 +51,7 @@ Public Class GalaxyTrackData
                             Exit Select
                         End If
                         rpy = New StationReply(stnMstr.Name, stnMstr.Description, stnMstr.StationID(), stnMstr.StationAlias, stnMstr.License)
-                        RaiseEvent ClientConnectionChanged(stnMstr, If(rpy.IsError, False, True))
+                        RaiseEvent ClientConnectionChanged(stnMstr, Not rpy.IsError)
                 End Select
             Else
                 rpy = New StationReply(ErrorCode.GALAXY_DB_CONNECTION_FAILED, ErrMsg)

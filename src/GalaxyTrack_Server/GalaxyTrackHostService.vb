@@ -10,16 +10,16 @@ Namespace GalaxyTrack_Server
 ''' </summary>
 <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)> _
 Public Class GalaxyTrackHostService
-    Implements RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostService
+    Implements IGalaxyTrackHostService
 
-    Private ReadOnly _Callbacks As IList(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback) = New List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback)
+    Private ReadOnly _Callbacks As IList(Of IGalaxyTrackHostServiceCallback) = New List(Of IGalaxyTrackHostServiceCallback)
     Private ReadOnly _ScanMgr As SystemManager
     ''' <summary>
     ''' This list is used by both notification methods, under the lock on _Callbacks. It is emptied
     ''' at the end of each pass.
     ''' </summary>
-    Private toBeRemoved As List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback) _
-                                = New List(Of RenleTro.GalaxyTrack.MasterSpas.Core.IGalaxyTrackHostServiceCallback)
+    Private toBeRemoved As List(Of IGalaxyTrackHostServiceCallback) _
+                                = New List(Of IGalaxyTrackHostServiceCallback)
 
     Public Sub New(ScanMgr As SystemManager)
         _ScanMgr = ScanMgr
@@ -58,7 +58,7 @@ Public Class GalaxyTrackHostService
 
     Public Function UpdateStationList() As Boolean Implements IGalaxyTrackHostService.UpdateStationList
         If _ScanMgr IsNot Nothing Then
-            _ScanMgr.UpdateStationlist()
+            _ScanMgr.UpdateStationList()
             ' True only means the refresh was requested, not that it succeeded.
             Return True
         End If
